@@ -318,7 +318,7 @@ Public Class Inventory_Report_CRPrintBarcode
                             Barcode_strByte = GenBarcode.EAN13(Barcode_str)
                             Barcode_strAddOn = GenBarcode.barcodeAddOn("")
                             rowResult.Item("ProductBarcode") = Barcode_strByte
-                            barcode.CodeText = Barcode_strByte
+                            barcode.CodeText = dtBarcodeDetail.Rows(idx).Item("ProductBarcode")
                             Dim _barcodeAsBytes As Byte() = barcode.drawBarcodeAsBytes
                             rowResult.Item("NewBarcode") = _barcodeAsBytes
                             rowResult.Item("NewBarcode2") = _barcodeAsBytes
@@ -418,7 +418,7 @@ Public Class Inventory_Report_CRPrintBarcode
                         End If
 
                         If i = 1 Then
-                            If i = curqty AndAlso dtBarcodeDetail.Rows.Count = 1 Then
+                            If i = curqty AndAlso idxIsDub = dtBarcodeDetail.Rows.Count Then
                                 dtResult.Rows.Add(rowResult)
                             End If
                         ElseIf i = curqty Then
