@@ -28,12 +28,20 @@ Public Class PageTests
 
     ' Makes the caller's table of (MaterialID, qty) pairs and returns its name.
     Private Shared Function CallerTable(ParamArray materialQty() As Integer) As String
-        Dim table As String = "labels_" & Guid.NewGuid().ToString("N")
+        Dim table As String = "dummy_labels_" & Guid.NewGuid().ToString("N")
         Execute("CREATE TABLE " & table & " (MaterialID INT, qty INT)")
         For i As Integer = 0 To materialQty.Length - 1 Step 2
             Execute("INSERT INTO " & table & " VALUES (@p0, @p1)", materialQty(i), materialQty(i + 1))
         Next
         Return table
+    End Function
+
+    Private Shared Function TableExists(ByVal table As String) As Boolean
+        Using cnn = Connect(),
+              cmd As New MySqlCommand("SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = DATABASE() AND table_name = @p0", cnn)
+            cmd.Parameters.AddWithValue("@p0", table)
+            Return CLng(cmd.ExecuteScalar()) > 0
+        End Using
     End Function
 
     Private Shared Function Fetch(ByVal table As String) As String
@@ -70,11 +78,19 @@ Public Class PageTests
         Assert.Equal({"TEA-01", "Green Tea", "25.00", "8SFKKAK*aaaaba+"}, {rows(0)("ProductCode"), rows(0)("ProductName1"), rows(0)("ProductPrice"), rows(0)("ProductBarcode")})
         Assert.Equal({"COF-02", "Coffee", "1,250.50"}, {rows(0)("ProductCode_2"), rows(0)("ProductName1_2"), rows(0)("ProductPrice_2")})
         Assert.NotEqual("0 bytes", rows(0)("NewBarcode"))
-        Using cnn = Connect(),
-              cmd As New MySqlCommand("SELECT COUNT(*) FROM information_schema.tables WHERE table_schema = DATABASE() AND table_name = @p0", cnn)
-            cmd.Parameters.AddWithValue("@p0", table)
-            Assert.Equal(0L, CLng(cmd.ExecuteScalar()))
-        End Using
+        Assert.False(TableExists(table))
+    End Sub
+
+    <Fact>
+    Public Sub TableNotNamedAsADummyIsNeitherReadNorDropped()
+        Dim table As String = "stock_" & Guid.NewGuid().ToString("N")
+        Execute("CREATE TABLE " & table & " (MaterialID INT, qty INT)")
+
+        Dim page As String = Fetch(table)
+
+        Assert.Contains("<div id=""resultText"">System.ArgumentException: Not a dummy table.", page)
+        Assert.True(TableExists(table))
+        Execute("DROP TABLE " & table)
     End Sub
 
     <Fact>
@@ -102,10 +118,10 @@ Public Class PageTests
 
     <Fact>
     Public Sub MissingCallerTableShowsTheErrorInThePage()
-        Dim page As String = Fetch("labels_missing")
+        Dim page As String = Fetch("dummy_labels_missing")
 
         Assert.Contains("<div id=""resultText"">MySql.Data.MySqlClient.MySqlException", page)
-        Assert.Contains("labels_missing&#39; doesn&#39;t exist", page)
+        Assert.Contains("dummy_labels_missing&#39; doesn&#39;t exist", page)
     End Sub
 
 End Class

@@ -30,6 +30,7 @@ Namespace CrystalDecisions.CrystalReports.Engine
     End Class
 
     Public Class ReportDocument
+        Inherits System.ComponentModel.Component
         Private dataSource As DataSet
         Public ReadOnly Property PrintOptions As New PrintOptions
         Public ReadOnly Property ExportOptions As New CrystalDecisions.Shared.ExportOptions
@@ -40,6 +41,10 @@ Namespace CrystalDecisions.CrystalReports.Engine
 
         Public Sub SetDataSource(ByVal dataSet As DataSet)
             dataSource = dataSet
+        End Sub
+
+        Public Sub Close()
+            dataSource = Nothing
         End Sub
 
         Public Sub Export(ByVal options As CrystalDecisions.Shared.ExportOptions)

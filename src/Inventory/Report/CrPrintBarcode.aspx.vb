@@ -106,7 +106,7 @@ Public Class Inventory_Report_CRPrintBarcode
             dsBarcodeInfo = Me.GenarateDataset(Request.QueryString("dummyTabaleBarcodeInfo"))
 
 
-            Dim myFile As String = folderPath + "/PrintBarcode_" & System.DateTime.Now.ToString("yyyyMMddHHmmss", InvC) & ".pdf"
+            Dim myFile As String = folderPath + "/PrintBarcode_" & System.DateTime.Now.ToString("yyyyMMddHHmmss", InvC) & "_" & Guid.NewGuid().ToString("N") & ".pdf"
 
             Dim rptDocument As ReportDocument
             rptDocument = New ReportDocument()
@@ -130,10 +130,14 @@ Public Class Inventory_Report_CRPrintBarcode
                 .FormatOptions = objRtfOpt
             End With
             rptDocument.Export(objExportOptions)
+            rptDocument.Close()
+            rptDocument.Dispose()
 
             Response.ContentType = "Application/pdf"
             Dim filePath As String = myFile
             Response.WriteFile(filePath)
+            Response.Flush()
+            File.Delete(filePath)
             Response.End()
 
             resultHTML.Text = strResult
@@ -246,6 +250,9 @@ Public Class Inventory_Report_CRPrintBarcode
 
         barcode.SymbologyType = SymbologyType.Code39C
 
+        If Not dummyTabaleBarcodeInfo Like "dummy*" Then
+            Throw New ArgumentException("Not a dummy table.", "dummyTabaleBarcodeInfo")
+        End If
         Dim safeTableName As String = "`" & Replace(dummyTabaleBarcodeInfo, "`", "``") & "`"
 
         strSQL = "SELECT * FROM " & safeTableName & " m LEFT JOIN barcodedetail b ON m.MaterialID=b.MaterialID INNER JOIN products p " & _
