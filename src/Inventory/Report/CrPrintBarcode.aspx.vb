@@ -89,7 +89,6 @@ Public Class Inventory_Report_CRPrintBarcode
 
 
             '-------------------------------------------------------------------
-            Dim strSQL As String = ""
 
             '--------------------------------------------------------------------------------
             'Generate CR
@@ -134,10 +133,9 @@ Public Class Inventory_Report_CRPrintBarcode
             rptDocument.Dispose()
 
             Response.ContentType = "Application/pdf"
-            Dim filePath As String = myFile
-            Response.WriteFile(filePath)
+            Response.WriteFile(myFile)
             Response.Flush()
-            File.Delete(filePath)
+            File.Delete(myFile)
             Response.End()
 
             resultHTML.Text = strResult
@@ -162,9 +160,7 @@ Public Class Inventory_Report_CRPrintBarcode
         Dim result As New PaperSize()
         Dim p As New PrintDocument()
         p.PrinterSettings.PrinterName = "PDF-XChange Printer 2012"
-        Dim sizes As String = ""
         For i As Integer = 0 To p.PrinterSettings.PaperSizes.Count - 1
-            sizes = sizes & p.PrinterSettings.PaperSizes.Item(i).PaperName
             If p.PrinterSettings.PaperSizes.Item(i).PaperName = sizeName Then
                 result = p.PrinterSettings.PaperSizes.Item(i)
                 Exit For
@@ -177,7 +173,6 @@ Public Class Inventory_Report_CRPrintBarcode
         Dim kind As Integer
         Dim p As New PrintDocument()
         p.PrinterSettings.PrinterName = "Microsoft XPS Document Writer"
-        Dim sizes As String = ""
         For i As Integer = 0 To p.PrinterSettings.PaperSizes.Count - 1
             If p.PrinterSettings.PaperSizes.Item(i).PaperName = sizeName Then
                 kind = p.PrinterSettings.PaperSizes.Item(i).GetType.GetField("kind", _
@@ -481,7 +476,6 @@ Public Class Inventory_Report_CRPrintBarcode
                         If Not IsDBNull(dtBarcodeDetail.Rows(idx).Item("ProductBarcode")) Then
                             Dim Barcode_str As String = ""
                             Dim Barcode_strByte As String = ""
-                            Dim Barcode_strAddOn As String = ""
                             Barcode_str = dtBarcodeDetail.Rows(idx).Item("ProductBarcode")
                             Barcode_str = Left(Barcode_str, 12)
                             Barcode_strByte = GenBarcode.EAN13(Barcode_str)
