@@ -260,10 +260,10 @@ Public Class Inventory_Report_CRPrintBarcode
         '--------------------------------------------------------------------------------------
         Dim columNo As Integer = 1
         Dim isdup As Boolean = False
-        Dim idxIsDub As Integer = 0
+        Dim rowNo As Integer = 0
         If dtBarcodeDetail.Rows.Count > 0 Then
             For idx As Integer = 0 To dtBarcodeDetail.Rows.Count - 1
-                idxIsDub = idx + 1
+                rowNo = idx + 1
                 Dim curqty As Integer = 0
 
                 curqty = dtBarcodeDetail.Rows(idx).Item("qty")
@@ -420,11 +420,11 @@ Public Class Inventory_Report_CRPrintBarcode
                         End If
 
                         If i = 1 Then
-                            If i = curqty AndAlso idxIsDub = dtBarcodeDetail.Rows.Count Then
+                            If i = curqty AndAlso rowNo = dtBarcodeDetail.Rows.Count Then
                                 dtResult.Rows.Add(rowResult)
                             End If
                         ElseIf i = curqty Then
-                            If (idxIsDub = dtBarcodeDetail.Rows.Count) Then
+                            If (rowNo = dtBarcodeDetail.Rows.Count) Then
                                 dtResult.Rows.Add(rowResult)
                             End If
                         Else
